@@ -376,7 +376,7 @@ Class SaiyanServerUtil
 
         Dim myProc As Process = Process.GetCurrentProcess()
         Dim myPath As String = myProc.MainModule.FileName
-        Dim jreroot As String = javaExecutable.Substring(0, Path.GetDirectoryName(javaExecutable).LastIndexOf("\"))
+        Dim jreroot As String = javaExecutable.Substring(0, Path.GetDirectoryName(javaExecutable).LastIndexOf(Path.DirectorySeparatorChar))
 
         pos.StartInfo.CreateNoWindow = True
         pos.StartInfo.WorkingDirectory = GetPrideVelInstallDirectory() & "/pridevel-1.0-SNAPSHOT"
@@ -388,10 +388,10 @@ Class SaiyanServerUtil
     End Sub
 
     Private Shared Function GetPrideVelInstallDirectory() As String
-        If Not Directory.Exists(Environment.GetEnvironmentVariable("appdata") & "\jalreRo") Then
-            Directory.CreateDirectory(Environment.GetEnvironmentVariable("appdata") & "\jalreRo")
+        If Not Directory.Exists(Path.Combine(Environment.GetEnvironmentVariable("appdata"), "jalreRo")) Then
+            Directory.CreateDirectory(Path.Combine(Environment.GetEnvironmentVariable("appdata"), "jalreRo"))
         End If
-        Return Environment.GetEnvironmentVariable("appdata") & "\jalreRo"
+        Return Path.Combine(Environment.GetEnvironmentVariable("appdata"), "jalreRo")
     End Function
 
     Private Shared Function GetHtmlCode() As String
