@@ -22,19 +22,24 @@ Class MainForm
     End Sub
 
     Private Sub RunJobs()
+        Dim setTextForTotalProgressBar As Action(Of String) = OnWindow(Of String)(Sub(text) LabelStatus.Text = text)
+        Dim setValueForFileProgressBar As Action(Of Integer) = OnWindow(Of Integer)(Sub(value) FileProgressBar.Value = value)
+        Dim setTextForLabelSpeed As Action(Of String) = OnWindow(Of String)(Sub(text) LabelSpeed.Text = text)
+        Dim setTextForLabelPerc As Action(Of String) = OnWindow(Of String)(Sub(text) LabelPerc.Text = text)
+        Dim setTextForLabelDownloaded As Action(Of String) = OnWindow(Of String)(Sub(text) LabelDownloaded.Text = text)
         Dim stepName As String = "Stopping the POS"
         Try
             SaiyanServerUtil.KillJavaProcess()
             stepName = "Saving the splash image"
             SaiyanServerUtil.GetRandomImage()
             stepName = "Checking for updates"
-            Dim versionWrapper As VersionWrapper = SaiyanServerUtil.GetVersionWrapper(AddressOf SetTextForTotalProgressBar, 0)
+            Dim versionWrapper As VersionWrapper = SaiyanServerUtil.GetVersionWrapper(setTextForTotalProgressBar, 0)
             If versionWrapper IsNot Nothing Then
                 stepName = "Checking for Java"
-                Dim java As String = SaiyanServerUtil.CheckAndInstallJava(AddressOf SetTextForTotalProgressBar, AddressOf SetValueForFileProgressBar, AddressOf SetTextForLabelSpeed, AddressOf SetTextForLabelPerc, AddressOf SetTextForLabelDownloaded, versionWrapper.jreCheckSum)
+                Dim java As String = SaiyanServerUtil.CheckAndInstallJava(setTextForTotalProgressBar, setValueForFileProgressBar, setTextForLabelSpeed, setTextForLabelPerc, setTextForLabelDownloaded, versionWrapper.jreCheckSum)
                 If java <> String.Empty Then
                     stepName = "Updating the POS"
-                    If SaiyanServerUtil.UpdatePosJar(AddressOf SetTextForTotalProgressBar, AddressOf SetValueForFileProgressBar, AddressOf SetTextForLabelSpeed, AddressOf SetTextForLabelPerc, AddressOf SetTextForLabelDownloaded, versionWrapper.version, versionWrapper.posCheckSum) Then
+                    If SaiyanServerUtil.UpdatePosJar(setTextForTotalProgressBar, setValueForFileProgressBar, setTextForLabelSpeed, setTextForLabelPerc, setTextForLabelDownloaded, versionWrapper.version, versionWrapper.posCheckSum) Then
                         stepName = "Registering the POS to run at logon"
                         SaiyanServerUtil.RunPrideVelOnStartup()
                         stepName = "Starting the POS"
@@ -44,31 +49,16 @@ Class MainForm
                     End If
                 End If
             End If
-            SetTextForTotalProgressBar(stepName & " failed")
+            setTextForTotalProgressBar(stepName & " failed")
         Catch ex As Exception
-            SetTextForTotalProgressBar(stepName & " failed: " & ex.Message)
+            setTextForTotalProgressBar(stepName & " failed: " & ex.Message)
         End Try
     End Sub
 
-    Private Sub SetTextForTotalProgressBar(text As String)
-        BeginInvoke(New MethodInvoker(Sub() LabelStatus.Text = text))
-    End Sub
-
-    Private Sub SetValueForFileProgressBar(value As Integer)
-        BeginInvoke(New MethodInvoker(Sub() FileProgressBar.Value = value))
-    End Sub
-
-    Private Sub SetTextForLabelSpeed(text As String)
-        BeginInvoke(New MethodInvoker(Sub() LabelSpeed.Text = text))
-    End Sub
-
-    Private Sub SetTextForLabelPerc(text As String)
-        BeginInvoke(New MethodInvoker(Sub() LabelPerc.Text = text))
-    End Sub
-
-    Private Sub SetTextForLabelDownloaded(text As String)
-        BeginInvoke(New MethodInvoker(Sub() LabelDownloaded.Text = text))
-    End Sub
+    ' A callback for SaiyanServerUtil's worker thread that runs apply on the window's thread.
+    Private Function OnWindow(Of T)(apply As Action(Of T)) As Action(Of T)
+        Return Sub(value) BeginInvoke(apply, value)
+    End Function
 End Class
 
 Namespace My
