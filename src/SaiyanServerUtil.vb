@@ -281,28 +281,29 @@ Class SaiyanServerUtil
 
         sw.Reset()
         setTextForTotalProgressBar.Invoke("Installing Java " & version & "...")
-        Dim zip As ZipFile = New ZipFile(GetPrideVelInstallDirectory() & "/jre.zip")
-        AddHandler zip.ExtractProgress, Sub(s, e)
-                                            If e.EventType = ZipProgressEventType.Extracting_AfterExtractEntry Then
-                                                Dim speed As Single = e.BytesTransferred / 1024.0F / CSng(sw.Elapsed.TotalSeconds)
-                                                Dim currentFileDisplayed As String = ""
-                                                Dim speedText As String = ""
-                                                If e.CurrentEntry IsNot Nothing Then
-                                                    currentFileDisplayed = "Extracting " & e.CurrentEntry.FileName
+        Using zip As ZipFile = New ZipFile(GetPrideVelInstallDirectory() & "/jre.zip")
+            AddHandler zip.ExtractProgress, Sub(s, e)
+                                                If e.EventType = ZipProgressEventType.Extracting_AfterExtractEntry Then
+                                                    Dim speed As Single = e.BytesTransferred / 1024.0F / CSng(sw.Elapsed.TotalSeconds)
+                                                    Dim currentFileDisplayed As String = ""
+                                                    Dim speedText As String = ""
+                                                    If e.CurrentEntry IsNot Nothing Then
+                                                        currentFileDisplayed = "Extracting " & e.CurrentEntry.FileName
+                                                    End If
+                                                    If speed >= 1024 Then
+                                                        speedText = String.Format("{0} MB/s", (speed / 1024.0F).ToString("0.00"))
+                                                    Else
+                                                        speedText = String.Format("{0} kB/s", speed.ToString("0.00"))
+                                                    End If
+                                                    setTextForLabelSpeed(speedText)
+                                                    setTextForLabelDownloaded(currentFileDisplayed)
+                                                    setTextForLabelPerc.Invoke((CDbl(e.EntriesExtracted) / e.EntriesTotal * 100).ToString("N0") & "%")
+                                                    progressStepForFileProgressBar.Invoke(CInt(CDbl(e.EntriesExtracted) / e.EntriesTotal * 100))
                                                 End If
-                                                If speed >= 1024 Then
-                                                    speedText = String.Format("{0} MB/s", (speed / 1024.0F).ToString("0.00"))
-                                                Else
-                                                    speedText = String.Format("{0} kB/s", speed.ToString("0.00"))
-                                                End If
-                                                setTextForLabelSpeed(speedText)
-                                                setTextForLabelDownloaded(currentFileDisplayed)
-                                                setTextForLabelPerc.Invoke((CDbl(e.EntriesExtracted) / e.EntriesTotal * 100).ToString("N0") & "%")
-                                                progressStepForFileProgressBar.Invoke(CInt(CDbl(e.EntriesExtracted) / e.EntriesTotal * 100))
-                                            End If
-                                        End Sub
-        sw.Start()
-        zip.ExtractAll(GetPrideVelInstallDirectory(), ExtractExistingFileAction.OverwriteSilently)
+                                            End Sub
+            sw.Start()
+            zip.ExtractAll(GetPrideVelInstallDirectory(), ExtractExistingFileAction.OverwriteSilently)
+        End Using
         sw.Reset()
         setTextForTotalProgressBar.Invoke("Installing Java " & version & "... Done")
     End Sub
