@@ -38,13 +38,14 @@ Class SaiyanServerUtil
             Try
                 Dim requestUrl As String = "http://" & CStr(Registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\net\ddns\brolly\pridevel", "serverName", "pos-server.example")) & "/secure/mobile/getVersion.php"
                 Dim request As HttpWebRequest = CType(WebRequest.Create(requestUrl), HttpWebRequest)
-                Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
-                Dim sr As New StreamReader(response.GetResponseStream())
-                Dim jsonBack As String = sr.ReadToEnd()
+                Using response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse),
+                      sr As New StreamReader(response.GetResponseStream())
+                    Dim jsonBack As String = sr.ReadToEnd()
 
-                Dim deserializedProduct As VersionWrapper = JsonConvert.DeserializeObject(Of VersionWrapper)(jsonBack)
+                    Dim deserializedProduct As VersionWrapper = JsonConvert.DeserializeObject(Of VersionWrapper)(jsonBack)
 
-                Return deserializedProduct
+                    Return deserializedProduct
+                End Using
             Catch ex As WebException
                 setTextForTotalProgressBar.Invoke("Checking for Updates: Error! Pausing..")
                 Threading.Thread.Sleep(15000)
