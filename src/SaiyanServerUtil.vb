@@ -115,7 +115,7 @@ Class SaiyanServerUtil
                 Dim versionText As String = versionArr(1)
                 Dim splitVersion() As String = versionText.Split("."c)
                 Dim javaVersion As Single = 0
-                Single.TryParse(splitVersion(0) & "." & splitVersion(1), javaVersion)
+                Single.TryParse(splitVersion(0) & "." & splitVersion(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, javaVersion)
 
                 If javaVersion >= MINIMUM_JAVA_VERSION Then
                     If versionArr(2).StartsWith("Java HotSpot(TM) Client VM") Then
@@ -147,7 +147,7 @@ Class SaiyanServerUtil
                 Dim splitVersion() As String = versionText.Split("."c)
                 Dim versionCheck As String = splitVersion(0) & "." & splitVersion(1)
                 Dim foundVersion As Single
-                If Single.TryParse(versionCheck, foundVersion) Then
+                If Single.TryParse(versionCheck, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, foundVersion) Then
                     If foundVersion >= MINIMUM_JAVA_VERSION Then
                         javaExecutableFound = javaExecutable
                     End If
