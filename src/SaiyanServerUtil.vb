@@ -162,10 +162,14 @@ Class SaiyanServerUtil
         Dim javaExecutables As List(Of String) = New List(Of String)()
         Try
             For Each d As String In Directory.GetDirectories(sDir)
-                For Each f As String In Directory.GetFiles(d, fileToSearchFor)
+                Try
+                    For Each f As String In Directory.GetFiles(d, fileToSearchFor)
 
-                    javaExecutables.Add(f)
-                Next
+                        javaExecutables.Add(f)
+                    Next
+                Catch ex As Exception
+                    Console.WriteLine(ex.Message)
+                End Try
                 Dim foundDirs As List(Of String) = DirSearch(d, fileToSearchFor)
                 If foundDirs.Count > 0 Then
                     javaExecutables.AddRange(foundDirs)
