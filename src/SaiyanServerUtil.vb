@@ -106,7 +106,8 @@ Class SaiyanServerUtil
             p.BeginErrorReadLine()
             p.WaitForExit()
             p.CancelOutputRead()
-            p.CancelOutputRead()
+            p.CancelErrorRead()
+            p.Dispose()
 
             Dim javaInformation As String = sb.ToString()
 
