@@ -320,9 +320,11 @@ Class SaiyanServerUtil
         Try
             Using client As WebClient = New WebClient()
                 Dim someObject As Object = New Object()
+                Dim downloadError As WebException = Nothing
                 Dim dl As DateTime = DateTime.Now
                 AddHandler client.DownloadFileCompleted, New AsyncCompletedEventHandler(Sub(s, e)
                                                                                             sw.Reset()
+                                                                                            downloadError = TryCast(e.Error, WebException)
                                                                                             SyncLock someObject
                                                                                                 Monitor.Pulse(someObject)
                                                                                             End SyncLock
@@ -363,6 +365,7 @@ Class SaiyanServerUtil
                     client.DownloadFileAsync(New Uri("http://www.vendor-downloads.example/" & fileName), GetPrideVelInstallDirectory() & "/" & fileName)
                     Monitor.Wait(someObject)
                 End SyncLock
+                If downloadError IsNot Nothing Then Throw downloadError
 
                 setTextForTotalProgressBar.Invoke(textForTotalProgressBar & " " & version & "... Done")
             End Using
