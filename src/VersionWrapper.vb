@@ -24,9 +24,9 @@ Friend Class VersionWrapper
         Dim other = TryCast(obj, VersionWrapper)
         Return other IsNot Nothing AndAlso
                id = other.id AndAlso
-               version = other.version AndAlso
-               jreCheckSum = other.jreCheckSum AndAlso
-               posCheckSum = other.posCheckSum
+               String.Equals(version, other.version) AndAlso
+               String.Equals(jreCheckSum, other.jreCheckSum) AndAlso
+               String.Equals(posCheckSum, other.posCheckSum)
     End Function
 
     Public Shared Operator =(wrapper1 As VersionWrapper, wrapper2 As VersionWrapper) As Boolean
