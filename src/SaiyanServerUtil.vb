@@ -36,7 +36,7 @@ Class SaiyanServerUtil
     Public Shared Function GetVersionWrapper(setTextForTotalProgressBar As Action(Of String), installAttempt As Integer) As VersionWrapper
         If installAttempt < 3 Then
             Try
-                Dim requestUrl As String = "http://" & CStr(Registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\net\ddns\brolly\pridevel", "serverName", "pos-server.example")) & "/secure/mobile/getVersion.php"
+                Dim requestUrl As String = "http://" & CStr(If(Registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\net\ddns\brolly\pridevel", "serverName", "pos-server.example"), "pos-server.example")) & "/secure/mobile/getVersion.php"
                 Dim request As HttpWebRequest = CType(WebRequest.Create(requestUrl), HttpWebRequest)
                 Using response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse),
                       sr As New StreamReader(response.GetResponseStream())
