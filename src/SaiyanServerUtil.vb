@@ -73,7 +73,7 @@ Class SaiyanServerUtil
         Dim foundExecutable As String = String.Empty
 
         Dim allExecutables As List(Of String) = DirSearch(Environment.GetEnvironmentVariable("appdata"), "java.exe")
-        For Each ex As String In allExecutables
+        For Each executable As String In allExecutables
             Dim sb As StringBuilder = New StringBuilder()
             Dim startInfo As ProcessStartInfo = New ProcessStartInfo With {
                 .CreateNoWindow = True,
@@ -82,7 +82,7 @@ Class SaiyanServerUtil
                 .RedirectStandardInput = True,
                 .UseShellExecute = False,
                 .Arguments = "-version",
-                .FileName = ex
+                .FileName = executable
             }
             Dim p As [Process] = New [Process] With {
                 .StartInfo = startInfo,
@@ -121,7 +121,7 @@ Class SaiyanServerUtil
                 If javaVersion >= MINIMUM_JAVA_VERSION Then
                     If versionArr(2).StartsWith("Java HotSpot(TM) Client VM") Then
                         setTextForTotalProgressBar.Invoke("Checking for Java:  " & javaVersion.ToString("F2", System.Globalization.CultureInfo.InvariantCulture))
-                        foundExecutable = ex
+                        foundExecutable = executable
                         Exit For
                     End If
                 End If
