@@ -319,14 +319,14 @@ Class SaiyanServerUtil
         Dim numErrors As Integer = 0
         Try
             Using client As WebClient = New WebClient()
-                Dim someObject As Object = New Object()
+                Dim completionLock As Object = New Object()
                 Dim downloadError As WebException = Nothing
                 Dim dl As DateTime = DateTime.Now
                 AddHandler client.DownloadFileCompleted, New AsyncCompletedEventHandler(Sub(s, e)
                                                                                             sw.Reset()
                                                                                             downloadError = TryCast(e.Error, WebException)
-                                                                                            SyncLock someObject
-                                                                                                Monitor.Pulse(someObject)
+                                                                                            SyncLock completionLock
+                                                                                                Monitor.Pulse(completionLock)
                                                                                             End SyncLock
                                                                                         End Sub)
                 AddHandler client.DownloadProgressChanged, New DownloadProgressChangedEventHandler(Sub(sender, e)
@@ -361,9 +361,9 @@ Class SaiyanServerUtil
                                                                                                   End Sub)
 
                 sw.Start()
-                SyncLock someObject
+                SyncLock completionLock
                     client.DownloadFileAsync(New Uri("http://www.vendor-downloads.example/" & fileName), GetPrideVelInstallDirectory() & "/" & fileName)
-                    Monitor.Wait(someObject)
+                    Monitor.Wait(completionLock)
                 End SyncLock
                 If downloadError IsNot Nothing Then Throw downloadError
 
