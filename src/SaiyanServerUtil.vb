@@ -316,12 +316,10 @@ Class SaiyanServerUtil
 
     Private Shared Sub DownloadFile(setTextForTotalProgressBar As Action(Of String), progressStepForFileProgressBar As Action(Of Integer), setTextForLabelSpeed As Action(Of String), setTextForLabelPerc As Action(Of String), setTextForLabelDownloaded As Action(Of String), version As String, fileName As String, textForTotalProgressBar As String)
         setTextForTotalProgressBar.Invoke(textForTotalProgressBar.Trim() & " " & version.Trim() & "...")
-        Dim numErrors As Integer = 0
         Try
             Using client As WebClient = New WebClient()
                 Dim completionLock As Object = New Object()
                 Dim downloadError As WebException = Nothing
-                Dim dl As DateTime = DateTime.Now
                 AddHandler client.DownloadFileCompleted, New AsyncCompletedEventHandler(Sub(s, e)
                                                                                             sw.Reset()
                                                                                             downloadError = TryCast(e.Error, WebException)
@@ -370,7 +368,6 @@ Class SaiyanServerUtil
                 setTextForTotalProgressBar.Invoke(textForTotalProgressBar & " " & version & "... Done")
             End Using
         Catch ex As WebException
-            numErrors += 1
             setTextForLabelDownloaded.Invoke("Timed out...")
             Threading.Thread.Sleep(5000)
         End Try
@@ -388,7 +385,6 @@ Class SaiyanServerUtil
 
         Dim myProc As Process = Process.GetCurrentProcess()
         Dim myPath As String = myProc.MainModule.FileName
-        Dim jreroot As String = javaExecutable.Substring(0, Path.GetDirectoryName(javaExecutable).LastIndexOf(Path.DirectorySeparatorChar))
 
         pos.StartInfo.CreateNoWindow = True
         pos.StartInfo.WorkingDirectory = GetPrideVelInstallDirectory() & "/pridevel-1.0-SNAPSHOT"
