@@ -42,9 +42,7 @@ Class SaiyanServerUtil
                       sr As New StreamReader(response.GetResponseStream())
                     Dim jsonBack As String = sr.ReadToEnd()
 
-                    Dim deserializedProduct As VersionWrapper = JsonConvert.DeserializeObject(Of VersionWrapper)(jsonBack)
-
-                    Return deserializedProduct
+                    Return JsonConvert.DeserializeObject(Of VersionWrapper)(jsonBack)
                 End Using
             Catch ex As WebException
                 setTextForTotalProgressBar.Invoke("Checking for Updates: Error! Pausing..")
@@ -271,8 +269,7 @@ Class SaiyanServerUtil
             Next
             myFileCheckSum = myFileCheckSum.ToLower()
 
-            Dim actualFlag As Boolean = myFileCheckSum.Equals(checkSum)
-            Return actualFlag
+            Return myFileCheckSum.Equals(checkSum)
         Else
             Return False
         End If
@@ -443,8 +440,7 @@ Class SaiyanServerUtil
         Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
 
         Using binReader As BinaryReader = New BinaryReader(response.GetResponseStream())
-            Dim byteImage As Byte() = binReader.ReadBytes(100000000)
-            Return byteImage
+            Return binReader.ReadBytes(100000000)
         End Using
     End Function
 
