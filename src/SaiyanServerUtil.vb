@@ -213,8 +213,8 @@ Class SaiyanServerUtil
                                                                                                              End If
                                                                                                              setTextForLabelSpeed.Invoke(speedText)
                                                                                                              setTextForLabelDownloaded.Invoke(currentFileDisplayed)
-                                                                                                             setTextForLabelPerc.Invoke((CDbl(e.EntriesExtracted) / e.EntriesTotal * 100).ToString("N0") & "%")
-                                                                                                             progressStepForFileProgressBar.Invoke(CInt(CDbl(e.EntriesExtracted) / e.EntriesTotal * 100))
+                                                                                                             setTextForLabelPerc.Invoke((e.EntriesExtracted / e.EntriesTotal * 100).ToString("N0") & "%")
+                                                                                                             progressStepForFileProgressBar.Invoke(CInt(e.EntriesExtracted / e.EntriesTotal * 100))
                                                                                                          End If
                                                                                                      End Sub)
                         sw.Start()
@@ -300,8 +300,8 @@ Class SaiyanServerUtil
                                                     End If
                                                     setTextForLabelSpeed(speedText)
                                                     setTextForLabelDownloaded(currentFileDisplayed)
-                                                    setTextForLabelPerc.Invoke((CDbl(e.EntriesExtracted) / e.EntriesTotal * 100).ToString("N0") & "%")
-                                                    progressStepForFileProgressBar.Invoke(CInt(CDbl(e.EntriesExtracted) / e.EntriesTotal * 100))
+                                                    setTextForLabelPerc.Invoke((e.EntriesExtracted / e.EntriesTotal * 100).ToString("N0") & "%")
+                                                    progressStepForFileProgressBar.Invoke(CInt(e.EntriesExtracted / e.EntriesTotal * 100))
                                                 End If
                                             End Sub
             sw.Start()
